@@ -19,7 +19,7 @@ Imports ePigeonUtils.Utils
 Imports TNUtils.TN.Data
 Imports TNUtils.TN.Utils
 Imports TNUtils.TN.Security
-Imports TNUtils.TN.Math
+Imports ePigeonUtils.TN.Math
 
 Imports ePigeonXmit
 Imports ePigeonXmit.XmitHelper

@@ -1,6 +1,6 @@
 Imports TNUtils.TN.Utils
 Imports TNUtils.TN.Security
-Imports TNUtils.TN.Math
+Imports ePigeonUtils.TN.Math
 ''' <summary>
 ''' Decodes a temporary key with the same group layout and checks as the "EP" keys. Group 4 encodes
 ''' an expiry offset instead of a client count.

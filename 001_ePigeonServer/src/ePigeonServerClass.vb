@@ -646,7 +646,7 @@ Public Class ePigeonServerClass
                             ConfirmReceipt(reply)
                         Case "DIS"
                             Dim DisconnUser() As String
-                            Dim Infos As RemoteUserInfos
+                            Dim Infos As New RemoteUserInfos
                             DisconnUser = Args.Split(vbStx)
                             Infos.UserID = DisconnUser(0)
                             Infos.MachineID = DisconnUser(1)
@@ -682,7 +682,7 @@ Public Class ePigeonServerClass
                         Case "MAD"
                             DeleteServerMachine(Args)
                         Case "MCA"
-                            ChangeMessagesStatus(Args, TN.Message.MessageStatus.Cancelled)
+                            ChangeMessagesStatus(Args, TN.Message.MessageStatus.Disabled)
                         Case "MDE"
                             SendCMDToAllClients("MDE", Args)
                         Case "MDU"
@@ -709,11 +709,11 @@ Public Class ePigeonServerClass
                             End With
                             AddCommandToQueue(reply)
                         Case "MUN"
-                            ChangeMessagesStatus(Args, TN.Message.MessageStatus.Unread)
+                            ChangeMessagesStatus(Args, TN.Message.MessageStatus.Active)
                         Case "MUP"
                             SetServerMessage(reply, False)
                         Case "PCA"
-                            ChangePackagesStatus(Args, TN.Message.MessageStatus.Cancelled)
+                            ChangePackagesStatus(Args, TN.Message.MessageStatus.Disabled)
                         Case "PDE"
                             SendCMDToAllClients("PDE", Args)
                         Case "PDU"
@@ -2584,12 +2584,12 @@ Public Class ePigeonServerClass
                     Case "1", "R", "r"
                         .MsgDelivery = ePigeonUtils.TN.Message.Delivery.Immediate  '/ = 1/0x31/'
                         ' --- Add the repeat parameters
-                        .RepeatStep = ePigeonUtils.TN.Message.RepeatSteps.OnMinute
+                        .RepeatStep = ePigeonUtils.TN.Message.RepeatSteps.repMinute
                         .RepeatValue = 1
                     Case "2", "C", "c"
-                        .MsgDelivery = ePigeonUtils.TN.Message.Delivery.Connect  '/ = 2/0x32/'
+                        .MsgDelivery = ePigeonUtils.TN.Message.Delivery.Logon  '/ = 2/0x32/'
                     Case "3", "L", "l"
-                        .MsgDelivery = ePigeonUtils.TN.Message.Delivery.Alarm  '/ = 3/0x33/'
+                        .MsgDelivery = ePigeonUtils.TN.Message.Delivery.Scheduled  '/ = 3/0x33/'
                     Case "I", "i"
                         .MsgDelivery = ePigeonUtils.TN.Message.Delivery.Immediate
                     Case Else
@@ -2612,7 +2612,7 @@ Public Class ePigeonServerClass
                 .RefID = .MsgID
                 .RepeatValue = 0
                 .StartDate = Date.Today
-                .Status = ePigeonUtils.TN.Message.MessageStatus.Unread
+                .Status = ePigeonUtils.TN.Message.MessageStatus.Active
 
             End With
             Dim Sender As New XmitData

@@ -1,4 +1,4 @@
-Imports TechNoelControls.TechNoel.Controls
+Imports ZaldeTecControls.ZaldeTec.Controls
 
 Partial Public Class AddRemoveItems
     Partial Private Class AddRemoveForm
@@ -190,7 +190,7 @@ Partial Public Class AddRemoveItems
             Me.lblAvailable.BackColor2 = System.Drawing.Color.Beige
             Me.lblAvailable.Font = New System.Drawing.Font("Microsoft Sans Serif", 10.0!, System.Drawing.FontStyle.Bold, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
             Me.lblAvailable.ForeColor = System.Drawing.Color.White
-            Me.lblAvailable.Justification = TechNoelControls.TechNoel.Controls.TNLabel.LabelJustification.Center
+            Me.lblAvailable.Justification = ZaldeTecControls.ZaldeTec.Controls.TNLabel.LabelJustification.Center
             Me.lblAvailable.Location = New System.Drawing.Point(48, 16)
             Me.lblAvailable.Name = "lblAvailable"
             Me.lblAvailable.Size = New System.Drawing.Size(152, 264)
@@ -203,7 +203,7 @@ Partial Public Class AddRemoveItems
             Me.lblSelected.BackColor2 = System.Drawing.Color.Beige
             Me.lblSelected.Font = New System.Drawing.Font("Microsoft Sans Serif", 10.0!, System.Drawing.FontStyle.Bold, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
             Me.lblSelected.ForeColor = System.Drawing.Color.White
-            Me.lblSelected.Justification = TechNoelControls.TechNoel.Controls.TNLabel.LabelJustification.Center
+            Me.lblSelected.Justification = ZaldeTecControls.ZaldeTec.Controls.TNLabel.LabelJustification.Center
             Me.lblSelected.Location = New System.Drawing.Point(240, 16)
             Me.lblSelected.Name = "lblSelected"
             Me.lblSelected.Size = New System.Drawing.Size(152, 264)

@@ -1,4 +1,4 @@
-Imports TechNoelControls.TechNoel.Controls
+Imports ZaldeTecControls.ZaldeTec.Controls
 
 Partial Public Class MsgBox
 

@@ -51,7 +51,7 @@ Partial Public Class ePigeonTool
             .PutString("Code", TN.Security.Encryption.Encode(uID))
             .Post()
             .Close()
-            MsgBox.Show("User " & uID & " added as ePigeon Administrator.", "New Administrator", MsgBoxIcon.Information, MsgBoxButtons.OK)
+            MsgBox.Show("User " & uID & " added as ePigeon Administrator.", "New Administrator", MsgBoxIcon.InformationIcon, MsgBoxButtons.OK)
         End With
         MyDB.Close()
         TNRegistry.SaveProperty("Server", "NewAdmin", uID)
@@ -84,13 +84,13 @@ Partial Public Class ePigeonTool
                 MsgBox.Show("The ePigeon Instant Messaging Server service may not be running.  " & _
                 "Information has been saved and will be used by the server when it will start." _
                 , "ePigeon Instant Messaging Server service not running", _
-                MsgBoxIcon.Asterisk, MsgBoxButtons.OK)
+                MsgBoxIcon.InformationIcon, MsgBoxButtons.OK)
             End If
         Catch
             MsgBox.Show("The ePigeon Instant Messaging Server service may not be running.  " & _
                            "Information has been saved and will be used by the server when it will start." _
                            , "ePigeon Instant Messaging Server service not running", _
-                           MsgBoxIcon.Asterisk, MsgBoxButtons.OK)
+                           MsgBoxIcon.InformationIcon, MsgBoxButtons.OK)
         Finally
             Try
                 sc.Close()
@@ -109,14 +109,14 @@ Partial Public Class ePigeonTool
 
         If Pass.Length = 0 Then
             If InputPass <> Reference Then
-                MsgBox.Show("ERR 01 - Wrong password", "ePigeonTool", MsgBoxIcon.Error, MsgBoxButtons.OK)
+                MsgBox.Show("ERR 01 - Wrong password", "ePigeonTool", MsgBoxIcon.ErrorIcon, MsgBoxButtons.OK)
                 Application.Exit()
             End If
         Else
             If Not myValidator.Validate("Password" & InputPass, Pass) Then
                 Pass = myValidator.Sign("Keeper" & Date.Today.Year.ToString & Date.Today.Month.ToString & Date.Today.Day.ToString)
                 If Pass <> InputPass Then
-                    MsgBox.Show("ERR 02 - Wrong password", "ePigeonTool", MsgBoxIcon.Error, MsgBoxButtons.OK)
+                    MsgBox.Show("ERR 02 - Wrong password", "ePigeonTool", MsgBoxIcon.ErrorIcon, MsgBoxButtons.OK)
                     Application.Exit()
                 End If
             End If
@@ -136,7 +136,7 @@ Partial Public Class ePigeonTool
         Pass2 = InputBox.AskPassword("Enter the new password again")
         If Pass1 = Pass2 Then
             If SaveProperty("Password", Pass1) Then
-                MsgBox.Show("New password has been saved.", "ePigeon Tool Password", MsgBoxIcon.Asterisk, MsgBoxButtons.OK)
+                MsgBox.Show("New password has been saved.", "ePigeon Tool Password", MsgBoxIcon.InformationIcon, MsgBoxButtons.OK)
             End If
         Else
             Exit Sub

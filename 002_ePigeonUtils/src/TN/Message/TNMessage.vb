@@ -223,7 +223,7 @@ Public Class TNMessage
             Dim NewDate As Date = Date.Now
 
             ' Ticks less a fixed offset, passed to Dec2Any with 36.
-            MyID = TNUtils.TN.Math.Conversion.Dec2Any(NewDate.Ticks - 632085120000000000, 36)
+            MyID = ePigeonUtils.TN.Math.Conversion.Dec2Any(NewDate.Ticks - 632085120000000000, 36)
 
             BuildID = New StringBuilder
             ' Left-pads MyID with 0 to 12 characters and puts - before every fourth character

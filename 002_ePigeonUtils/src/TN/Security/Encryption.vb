@@ -1,7 +1,7 @@
 Imports System.Text
 Imports System.Security.Cryptography
 Imports System.Text.Encoding
-Imports TNUtils.TN.Math.Conversion
+Imports ePigeonUtils.TN.Math.Conversion
 
 Namespace TN.Security
 Public Class Encryption
