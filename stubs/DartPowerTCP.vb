@@ -145,6 +145,8 @@ Namespace Dart.PowerTCP.Sockets
         Private Sub Serve(ByVal Client As Tcp)
             Try
                 RaiseEvent Connection(Me, New ConnectionEventArgs(Client))
+            Catch
+                ' A handler's failure ends its connection, not the program.
             Finally
                 SyncLock Clients
                     Clients.Remove(Client)

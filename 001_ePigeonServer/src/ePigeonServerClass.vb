@@ -2396,6 +2396,8 @@ Public Class ePigeonServerClass
             MyTrace.WriteLine("ePigeonServer:AddCommandToQueue - " & Command.CMD & " - " & Command.UserID)
         End If
         Dim Clients As ArrayList
+        ' Works on a copy: routing sets .TCP, which must not stick to the caller's command.
+        Command = New XmitData(Command)
         With Command
             .Encrypted = Encryptor.Encrypt(.CMD & vbSoh & .Args & vbNullChar & .UserID & vbNullChar & .Agent & vbNullChar & .IP)
             .Count = 0
