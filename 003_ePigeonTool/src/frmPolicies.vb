@@ -22,6 +22,9 @@ Public Class frmPolicies
         FormBorderStyle = FormBorderStyle.FixedSingle
         MaximizeBox = False
         MinimizeBox = False
+        Grid.Name = "Grid"
+        btnOK.Name = "btnOK"
+        btnCancel.Name = "btnCancel"
         Grid.SetBounds(8, 8, 384, 376)
         Grid.SelectedObject = New Policies
         btnOK.SetBounds(192, 396, 96, 32)

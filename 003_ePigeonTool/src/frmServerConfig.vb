@@ -22,6 +22,9 @@ Public Class frmServerConfig
         FormBorderStyle = FormBorderStyle.FixedSingle
         MaximizeBox = False
         MinimizeBox = False
+        Grid.Name = "Grid"
+        btnOK.Name = "btnOK"
+        btnCancel.Name = "btnCancel"
         Grid.SetBounds(8, 8, 384, 276)
         Grid.SelectedObject = New ServerConfig
         btnOK.SetBounds(192, 296, 96, 32)
