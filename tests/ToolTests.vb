@@ -4,9 +4,16 @@ Imports ePigeonUtils
 Imports Xunit
 
 Public Class ToolTests
+    Implements IDisposable
+
     Private Const NotRunning As String = "The ePigeon Instant Messaging Server service may not be running."
 
+    ''' <summary>Each test starts and ends with no tool password stored.</summary>
     Public Sub New()
+        Registry.LocalMachine.DeleteSubKeyTree("Software\ZaldeTec Inc.\ePigeon\Server\Tool", False)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
         Registry.LocalMachine.DeleteSubKeyTree("Software\ZaldeTec Inc.\ePigeon\Server\Tool", False)
     End Sub
 
