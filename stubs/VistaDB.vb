@@ -57,8 +57,9 @@ Namespace VistaDB
                 Try
                     Return Work()
                 Finally
+                    ' Closing deletes the lock file (DeleteOnClose); deleting it again could remove
+                    ' a lock that another process has taken since.
                     LockFile.Close()
-                    If File.Exists(LockName) Then File.Delete(LockName)
                 End Try
             End SyncLock
         End Function
