@@ -1,5 +1,6 @@
 ' Stand-in for NineRays.Windows.Forms.Magnetic (a third-party button library that can't be had
-' here): a plain Button that carries the properties the designers set.
+' here): a plain Button that carries the properties the designers set. The dialogs close
+' themselves from their Click handlers, so the DialogResult a designer sets is kept, not acted on.
 Namespace NineRays.Windows.Forms.Magnetic
     Public Enum FlatStyle3D
         Flat
@@ -31,6 +32,7 @@ Namespace NineRays.Windows.Forms.Magnetic
         Public Property BorderColor As System.Drawing.Color
         Public Property BorderHighlightColor As System.Drawing.Color
         Public Property BorderWidth As Integer
+        Public Shadows Property DialogResult As System.Windows.Forms.DialogResult
         Public Property FaceColor As System.Drawing.Color
         Public Shadows Property FlatStyle As FlatStyle3D
         Public Property HighlightColor As System.Drawing.Color

@@ -63,17 +63,22 @@ Public Class DialogTests
                 Users.PutString("UserID", Name)
                 Users.Post()
             Next
-            Dim Available As String() = Nothing, Selected As String() = Nothing
+            Dim Available As String() = Nothing, Selected As String() = Nothing, Added As String() = Nothing
             WhenShown(Sub(F)
                           Available = Find(Of ListBox)(F, "lstAvailable").Items.Cast(Of String).ToArray
                           Selected = Find(Of ListBox)(F, "lstSelected").Items.Cast(Of String).ToArray
                           Find(Of ListBox)(F, "lstAvailable").SelectedItem = "c"
                           Click(F, "btnAdd")
-                          Click(F, "btnOK")
+                          ' The dialog's own loop runs between the two clicks.
+                          WhenShown(Sub(G)
+                                        Added = Find(Of ListBox)(G, "lstSelected").Items.Cast(Of String).ToArray
+                                        Click(G, "btnOK")
+                                    End Sub)
                       End Sub)
             Assert.Equal("x,a,c", AddRemoveItems.GetItems(DataList.Users, "a,x"))
             Assert.Equal({"b", "c"}, Available)
             Assert.Equal({"a"}, Selected)
+            Assert.Equal({"a", "c"}, Added)
             WhenShown(Sub(F) Click(F, "btnCancel"))
             Assert.Equal("a,x", AddRemoveItems.GetItems(DataList.Users, "a,x"))
         End Sub)

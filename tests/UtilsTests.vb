@@ -160,7 +160,7 @@ Public Class UtilsTests
         Assert.Equal("0", Dec2Any(0, 31))
         Assert.Equal(1295L, Any2Dec("zz", 36))
         Assert.Equal(123456789L, Any2Dec(Dec2Any(123456789, 31), 31))
-        Assert.Throws(Of FormatException)(Function() Any2Dec("Z", 31))
+        Assert.StartsWith("Conversion.Any2Dec():", Assert.Throws(Of Exception)(Function() Any2Dec("Z", 31)).Message)
     End Sub
 
     <Fact>

@@ -65,7 +65,7 @@ Namespace ZaldeTec.Controls
             End Get
             Set(ByVal Value As LabelJustification)
                 _Justification = Value
-                TextAlign = IIf(Value = LabelJustification.Center, ContentAlignment.MiddleCenter, ContentAlignment.MiddleLeft)
+                TextAlign = IIf(Value = LabelJustification.Center, ContentAlignment.TopCenter, ContentAlignment.TopLeft)
             End Set
         End Property
 

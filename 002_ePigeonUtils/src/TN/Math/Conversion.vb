@@ -6,8 +6,6 @@ Namespace TN.Math
         Private Const DIGITS As String = "0123456789ABCDEFGHIJKLMNOPQRSTUVWXYZ"
 
         Public Function Dec2Any(ByVal Value As Long, ByVal Base As Integer) As String
-            If Base < 2 Or Base > 36 Then Throw New ArgumentOutOfRangeException("Base")
-            If Value < 0 Then Throw New ArgumentOutOfRangeException("Value")
             If Value = 0 Then Return "0"
             Dim Result As New System.Text.StringBuilder
             While Value > 0
@@ -18,11 +16,10 @@ Namespace TN.Math
         End Function
 
         Public Function Any2Dec(ByVal Text As String, ByVal Base As Integer) As Long
-            If Base < 2 Or Base > 36 Then Throw New ArgumentOutOfRangeException("Base")
             Dim Result As Long = 0
             For Each C As Char In Text.ToUpperInvariant
                 Dim Digit As Integer = DIGITS.IndexOf(C)
-                If Digit < 0 Or Digit >= Base Then Throw New FormatException("Invalid digit '" & C & "' for base " & Base)
+                If Digit < 0 Or Digit >= Base Then Throw New Exception("Conversion.Any2Dec():" & vbCrLf & "Invalid digit '" & C & "' for base " & Base)
                 Result = Result * Base + Digit
             Next
             Return Result
