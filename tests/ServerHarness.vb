@@ -92,6 +92,14 @@ Public Class ServerRun
         Return Result
     End Function
 
+    Public Sub AddAdministrator(ByVal UserID As String)
+        Dim Admins As VistaDBTable = Table("tblAdministrators")
+        Admins.Insert()
+        Admins.PutString("UserID", UserID)
+        Admins.PutInt32("Authority", 3)
+        Admins.Post()
+    End Sub
+
     Public Function Has(ByVal TableName As String, ByVal Key As String) As Boolean
         Return Table(TableName).Find(Key, "PrimaryKey")
     End Function

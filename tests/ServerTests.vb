@@ -100,6 +100,14 @@ Public Class ServerTests
             Assert.Equal("127.0.0.1", Machines.GetString("MachineIP"))
             Assert.Equal("2.0", Machines.GetString("Version"))
 
+            ' Removing a connection twice leaves the user's other connection in place.
+            Dim Second As TestClient = Run.Logon("joe", "PC9")
+            Second.Send("DIS", "joe" & STX & "PC9" & STX & "YES")
+            Second.Send("DIS", "joe" & STX & "PC9" & STX & "YES")
+            Second.Send("RPL", "M9" & STX & Date.Now.AddDays(7).ToString & STX & "still there" & STX & "True" & STX & "joe")
+            Second.UntilWatchdog()
+            Assert.Equal("still there", ArgsOf(Joe.Expect("MSG")))
+
             For Each Name In {"u2", "u3", "u4", "u5", "u6"}
                 Joe.Send("USR", "UID=" & Name & "|MID=PC1|MIP=127.0.0.1|USN=x|LNG=0" & STX & "2.0")
             Next
@@ -234,6 +242,7 @@ Public Class ServerTests
     <Fact>
     Public Sub TemplatesGroupsUsersMachinesAdministratorsAndReceipts()
         Using Run As New ServerRun
+            Run.AddAdministrator("joe")
             Dim Joe As TestClient = Run.Logon("joe")
             Dim Ann As TestClient = Run.Logon("ann", "PC2")
             Joe.Send("STP", "T1" & STX & "template text")
@@ -262,13 +271,18 @@ Public Class ServerTests
             Joe.UntilWatchdog()
             Assert.False(Run.Has("tblMachines", "MachineID:'PC2'"))
 
-            Joe.Send("ADM", "ann, joe" & STX & "2")
+            Joe.Send("ADM", "ann, joe" & STX & "3")
             Joe.Send("RAD")
             Assert.Equal({"AUT", "RAD", "RAD", "RA_"}, Cmds(Joe.UntilWatchdog()))
             Assert.Equal({"AUT"}, Cmds(Ann.UntilWatchdog()))
             Joe.Send("ADM", "ann" & STX & "0")
             Joe.UntilWatchdog()
             Assert.Equal("0", Ann.UntilWatchdog().Single.Args)
+            Assert.False(Run.Has("tblAdministrators", "UserID:'ann'"))
+            ' Only an administrator grants authority.
+            Ann.Send("ADM", "ann" & STX & "3")
+            Ann.Send("ADA", "ann")
+            Assert.Empty(Ann.UntilWatchdog())
             Assert.False(Run.Has("tblAdministrators", "UserID:'ann'"))
             Joe.Send("ADA", "ann")
             Joe.UntilWatchdog()
@@ -295,7 +309,11 @@ Public Class ServerTests
     Public Sub Policies_AreGlobalOrPerUser()
         Using Run As New ServerRun
             Try
+                Run.AddAdministrator("joe")
                 Dim Joe As TestClient = Run.Logon("joe")
+                Dim Ann As TestClient = Run.Logon("ann")
+                Ann.Send("GPU", "MSGS;")
+                Assert.Empty(Ann.UntilWatchdog())
                 Joe.Send("GPR")
                 Assert.Equal("RCON=60;", Joe.UntilWatchdog().Single.Args)
                 Joe.Send("GPU", "EXIT;LFTM=3;")
@@ -338,7 +356,12 @@ Public Class ServerTests
     <Fact>
     Public Sub ServerConfiguration_IsReadSavedAndApplied()
         Using Run As New ServerRun(Sub(C) C.GenEnabled = True)
-            Dim Joe As TestClient = Run.Connect()
+            Run.AddAdministrator("joe")
+            Dim Joe As TestClient = Run.Logon("joe")
+            Dim Ann As TestClient = Run.Logon("ann")
+            Ann.Send("SCU", Run.Config.ToString & "CLOC=/srv/ann;")
+            Ann.UntilWatchdog()
+            Assert.Equal("", New ServerConfig().ClientUpgradeLocation)
             Joe.Send("SCR")
             Assert.Equal(Run.Config.ToString, Joe.UntilWatchdog().Single.Args)
             Dim NewGenPort As Integer = ServerRun.FreePort()
@@ -363,7 +386,12 @@ Public Class ServerTests
     <Fact>
     Public Sub Registration_RefusesABadKey()
         Using Run As New ServerRun
-            Dim Joe As TestClient = Run.Connect()
+            Run.AddAdministrator("joe")
+            Dim Joe As TestClient = Run.Logon("joe")
+            Dim Ann As TestClient = Run.Logon("ann")
+            Ann.Send("SRI")
+            Ann.Send("SRR")
+            Assert.Empty(Ann.UntilWatchdog())
             Joe.Send("SRE", "EP1-BAD-KEY" & STX & "Someone")
             Assert.StartsWith("Registration process failed: ", Joe.UntilWatchdog().Single.Args)
             Joe.Send("SRI")
@@ -413,6 +441,14 @@ Public Class ServerTests
                 Assert.Equal("ALERT", Received.MsgLevel)
                 Assert.Equal("joe,ann", Received.Target)
                 Assert.Equal(1, Run.Table("tblMessages").RowCount)
+            End Using
+            Using Generator As New TcpClient("127.0.0.1", Run.Config.GenPort)
+                Dim Line As Byte() = Text.Encoding.ASCII.GetBytes("Backup late|0|host|R|joe")
+                Generator.GetStream.Write(Line, 0, Line.Length)
+                Dim Received As New TNMessage(New ePigeonXmit.XmitData(Joe.Expect("MSG")).Args)
+                Assert.Equal(1, Received.RepeatValue)
+                Assert.Equal(RepeatSteps.repMinute, Received.RepeatStep)
+                Assert.True(Run.Has("tblMessages", "MsgID:'" & Received.MsgID & "'"))
             End Using
         End Using
     End Sub

@@ -23,8 +23,8 @@ Public Class ClientsCollection
     Public Sub Remove(ByVal UserID As String, ByVal TCPClient As Dart.PowerTCP.Sockets.Tcp)
         If (Me.Dictionary.Contains(UserID)) Then
             ' The last connection is never removed alone. The whole entry goes, so no user keeps
-            ' an empty list, and an unknown user is ignored.
-            If Me(UserID).Count > 1 Then
+            ' an empty list; an unknown user or a connection not in the list is ignored.
+            If Me(UserID).Count > 1 OrElse Not Me(UserID).Contains(TCPClient) Then
                 Me(UserID).Remove(TCPClient)
             Else
                 Me.Dictionary.Remove(UserID)

@@ -373,6 +373,7 @@ Public Class ePigeonServerClass
         Catch ex As Exception
             MyTrace.WriteException(ex)
         End Try
+        Levels.Close()
     End Sub
     ''' <summary>
     ''' Starts the client and generator servers
@@ -610,6 +611,7 @@ Public Class ePigeonServerClass
 
                     Select Case cmd
                         Case "ADA"
+                            If Not IsAdministrator(Q) Then Exit Select
                             With reply
                                 .CMD = "AUT"
                                 .UserID = Args
@@ -618,6 +620,7 @@ Public Class ePigeonServerClass
                             End With
                             AddCommandToQueue(reply)
                         Case "ADM"
+                            If Not IsAdministrator(Q) Then Exit Select
                             Authorities(reply)
                         Case "AGN"
                             IsThisAgent = True
@@ -666,6 +669,7 @@ Public Class ePigeonServerClass
                             End With
                             AddCommandToQueue(reply)
                         Case "GPU"
+                            If Not IsAdministrator(Q) Then Exit Select
                             GlobalPolicies = Args
                             Dim NewPolicy As New Policies(Args)
                             NewPolicy.SaveProperties()
@@ -832,6 +836,7 @@ Public Class ePigeonServerClass
                             End With
                             AddCommandToQueue(reply)
                         Case "SCU"
+                            If Not IsAdministrator(Q) Then Exit Select
                             Dim OldConfig As New ServerConfig(Config)
 
                             Config.ToObject(Args)
@@ -864,6 +869,7 @@ Public Class ePigeonServerClass
                                 AddCommandToQueue(reply)
                             End Try
                         Case "SRI"
+                            If Not IsAdministrator(Q) Then Exit Select
                             With reply
                                 .TCP = e.Tcp
                                 .CMD = "IUS"
@@ -871,6 +877,7 @@ Public Class ePigeonServerClass
                             End With
                             AddCommandToQueue(reply)
                         Case "SRR"
+                            If Not IsAdministrator(Q) Then Exit Select
                             With reply
                                 .TCP = e.Tcp
                                 .CMD = "SRE"
@@ -906,6 +913,7 @@ Public Class ePigeonServerClass
                             End With
                             AddCommandToQueue(reply)
                         Case "UPD"
+                            If Not IsAdministrator(Q) Then Exit Select
                             AddUserPolicies(Args, GlobalPolicies)
                             With reply
                                 .CMD = "POL"
@@ -922,6 +930,7 @@ Public Class ePigeonServerClass
                             End With
                             AddCommandToQueue(reply)
                         Case "UPU"
+                            If Not IsAdministrator(Q) Then Exit Select
                             Dim Data() As String
                             Data = Args.Split(vbStx)
                             AddUserPolicies(Data(0), Data(1))
@@ -1988,6 +1997,7 @@ Public Class ePigeonServerClass
             Catch
                 Agent = ""
             End Try
+            .Close()
         End With
         Return Agent
     End Function
@@ -2137,6 +2147,7 @@ Public Class ePigeonServerClass
                 .PutString("UserName", UserName)
                 .Post()
             End If
+            .Close()
         End With
     End Sub
 
@@ -2160,6 +2171,7 @@ Public Class ePigeonServerClass
             End If
             .PutBoolean("Connected", Connected)
             .Post()
+            .Close()
         End With
         Machines = MyDB.OpenVistaTable("tblMachines")
         With Machines
@@ -2176,6 +2188,7 @@ Public Class ePigeonServerClass
             End If
             .PutBoolean("Connected", Connected)
             .Post()
+            .Close()
         End With
         Return Success
     End Function
@@ -2251,6 +2264,7 @@ Public Class ePigeonServerClass
                             End Try
                         End If
                     Next
+                    .Close()
                 End With
                 Notify = Nothing
             End If
@@ -2363,6 +2377,22 @@ Public Class ePigeonServerClass
         AddCommandToQueue(Command)
     End Sub
 
+    ''' <summary>
+    ''' True when a user identified on the connection (USR) is an administrator in tblAdministrators.
+    ''' </summary>
+    Friend Function IsAdministrator(ByVal Users As Collection) As Boolean
+        Dim Admins As VistaDBTable = MyDB.OpenVistaTable("tblAdministrators")
+        IsAdministrator = False
+        With Admins
+            For Each User As RemoteUserInfos In Users
+                If .Find("UserID:'" & User.UserID.Replace("'", "''") & "'", "PrimaryKey") AndAlso .GetInt32("Authority") = UserInfos.Authority.Administrator Then
+                    IsAdministrator = True
+                End If
+            Next
+            .Close()
+        End With
+    End Function
+
     Friend Function GetUserPolicies(ByVal UserID As String) As String
         If Config.Trace Then
             MyTrace.WriteLine("ePigeonServer:GetUserPolicies")
@@ -2457,7 +2487,9 @@ Public Class ePigeonServerClass
         Do
             While Q.Count > 0
                 Sent = True
-                Command = CType(Q.Dequeue, XmitData)
+                SyncLock SyncMe
+                    Command = CType(Q.Dequeue, XmitData)
+                End SyncLock
                 If Command.TCP Is Nothing Then
                     If Command.CMD = "RST" Then
                         CloseConnections()
@@ -2570,6 +2602,7 @@ Public Class ePigeonServerClass
         GenMessage = New ePigeonUtils.TN.Message.TNMessage
         Try
             With GenMessage
+                .MsgID = MsgID
                 .Message = Data(0)
                 Select Case Data(1) '                    MsgLevel'/0x02,1,4/'
                     Case "1", "W", "w"
@@ -2612,7 +2645,6 @@ Public Class ePigeonServerClass
                 .Notify = False
                 .ReceiptRequired = True
                 .RefID = .MsgID
-                .RepeatValue = 0
                 .StartDate = Date.Today
                 .Status = ePigeonUtils.TN.Message.MessageStatus.Active
 
