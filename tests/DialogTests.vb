@@ -26,6 +26,9 @@ Public Class DialogTests
             Assert.Equal(MsgBoxButtonPressed.CancelButton, MsgBox.Show("Text", "Title", MsgBoxIcon.InputIcon, MsgBoxButtons.Yes_No_Cancel))
             WhenShown(Sub(F) Click(F, "btn1"))
             Assert.Equal(MsgBoxButtonPressed.YesButton, MsgBox.Show("Text", "Title", MsgBoxIcon.InputIcon, MsgBoxButtons.Yes_No_Cancel))
+            ' Closed from the title bar.
+            WhenShown(Sub(F) F.Close())
+            Assert.Equal(MsgBoxButtonPressed.CancelButton, MsgBox.Show("Text", "Title", MsgBoxIcon.InputIcon, MsgBoxButtons.Yes_No_Cancel))
         End Sub)
     End Sub
 
@@ -79,6 +82,8 @@ Public Class DialogTests
             Assert.Equal({"b", "c"}, Available)
             Assert.Equal({"a"}, Selected)
             Assert.Equal({"a", "c"}, Added)
+            WhenShown(Sub(F) F.Close())
+            Assert.Equal("a,x", AddRemoveItems.GetItems(DataList.Users, "a,x"))
             WhenShown(Sub(F) Click(F, "btnCancel"))
             Assert.Equal("a,x", AddRemoveItems.GetItems(DataList.Users, "a,x"))
         End Sub)

@@ -34,6 +34,10 @@ Public Class UtilsTests
         Read.ToObject("PORT=58502;")
         Assert.False(Read.GenEnabled)
         Assert.Equal("PORT=58502;UDPP=58502;", Read.ToString)
+        Dim Copy As New ServerConfig(Read)
+        Copy.ClientUpgradeLocation = "/srv/copy"
+        Copy.SaveConfig()
+        Assert.Equal("/srv/copy", New ServerConfig().ClientUpgradeLocation)
         File.Delete(LibFolder & "\Server.xml")
     End Sub
 
@@ -77,6 +81,9 @@ Public Class UtilsTests
         Assert.Equal("other", Read.ServerName)
         Read.ServerPort = 58502
         Assert.Equal(41000, Read.ServerPort)
+        Dim Copy As New AgentConfig(Read)
+        Copy.SaveConfig()
+        Assert.Equal("other", New AgentConfig().ServerName)
         File.Delete(LibFolder & "\Agent.xml")
     End Sub
 
@@ -110,6 +117,7 @@ Public Class UtilsTests
         Assert.True(Pol.CanSendMessages)
         Assert.Equal("EXIT;LFTM=14;DEXT=exe,bat;SEND;RCON=30;", Pol.ToString)
         Assert.Equal("RCON=60;", New Policies("").ToString)
+        Assert.Equal(0, New Policies(New Policies("RCON=0;").ToString).Reconnect)
     End Sub
 
     <Fact>
@@ -141,6 +149,8 @@ Public Class UtilsTests
         Assert.Equal(RepeatSteps.repHour, Copy.RepeatStep)
         Copy.Message = "changed"
         Assert.False(CBool(Copy.IsIdentical(Text)))
+        Dim Fresh As New TNMessage("0000-AAAA-CCCC", "Created now")
+        Assert.True(CBool(Fresh.IsIdentical(Fresh.ToString)))
     End Sub
 
     <Fact>
@@ -168,6 +178,7 @@ Public Class UtilsTests
         Dim Enc As New Encryption
         Dim Frame As Byte() = Enc.Encrypt("CMD" & ChrW(1) & "args")
         Assert.Equal("CMD" & ChrW(1) & "args", Enc.Decrypt(Frame))
+        Assert.Equal("Café", Enc.Decrypt(Enc.Encrypt("Café")))
         Dim Stream As Byte() = Frame.Concat(Enc.Encrypt("WDG")).ToArray
         Dim Reader As New Encryption
         Dim Got As New List(Of String)

@@ -133,7 +133,7 @@ Partial Public Class AddRemoveItems
             Me.btnAdd.BorderHighlightColor = System.Drawing.Color.DarkKhaki
             Me.btnAdd.BorderWidth = 4
             Me.btnAdd.Cursor = System.Windows.Forms.Cursors.Hand
-            Me.btnAdd.DialogResult = System.Windows.Forms.DialogResult.Cancel
+            Me.btnAdd.DialogResult = System.Windows.Forms.DialogResult.None
             Me.btnAdd.FaceColor = System.Drawing.Color.FromArgb(CType(CType(0, Byte), Integer), CType(CType(0, Byte), Integer), CType(CType(0, Byte), Integer), CType(CType(0, Byte), Integer))
             Me.btnAdd.FlatStyle = NineRays.Windows.Forms.Magnetic.FlatStyle3D.Popup
             Me.btnAdd.Font = New System.Drawing.Font("Microsoft Sans Serif", 8.25!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
@@ -157,7 +157,7 @@ Partial Public Class AddRemoveItems
             Me.btnRemove.BorderHighlightColor = System.Drawing.Color.DarkKhaki
             Me.btnRemove.BorderWidth = 4
             Me.btnRemove.Cursor = System.Windows.Forms.Cursors.Hand
-            Me.btnRemove.DialogResult = System.Windows.Forms.DialogResult.Cancel
+            Me.btnRemove.DialogResult = System.Windows.Forms.DialogResult.None
             Me.btnRemove.FaceColor = System.Drawing.Color.FromArgb(CType(CType(0, Byte), Integer), CType(CType(0, Byte), Integer), CType(CType(0, Byte), Integer), CType(CType(0, Byte), Integer))
             Me.btnRemove.FlatStyle = NineRays.Windows.Forms.Magnetic.FlatStyle3D.Popup
             Me.btnRemove.Font = New System.Drawing.Font("Microsoft Sans Serif", 8.25!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(0, Byte))

@@ -176,6 +176,8 @@ Partial Public Class AddRemoveItems
     Public Shared Function GetItems(ByVal ListType As DataList, ByVal ActualList As String) As String
         Dim myform As New AddRemoveForm(ListType)
         myform.RemoveActual(ActualList)
+        ' Closed from its title bar, the dialog returns the list unchanged, as Cancel does.
+        Retour = ActualList
         myform.ShowDialog()
         myform.Dispose()
         GC.Collect()

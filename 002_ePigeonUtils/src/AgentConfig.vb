@@ -114,6 +114,7 @@ Public Class AgentConfig
             _ClientPort = Cfg.ClientPort
             _ServerPort = Cfg.ServerPort
             _ServerName = Cfg.ServerName
+            _ConfigFileName = Cfg._ConfigFileName
         Catch Ex As Exception
             Throw New Exception("AgentConfig.CopyTo():" + ControlChars.NewLine + Ex.Message)
         End Try

@@ -2,7 +2,8 @@
 
 Partial Public Class MsgBox
     ''' <summary>
-    ''' Only the button click handler sets this; Show returns it once the dialog closes.
+    ''' Show starts it at CancelButton, the answer of a dialog closed from its title bar; the button
+    ''' click handler sets it, and Show returns it once the dialog closes.
     ''' </summary>
     Shared ButtonPressed As MsgBoxButtonPressed
 
@@ -56,7 +57,9 @@ Partial Public Class MsgBox
 
             If Buttons = MsgBoxButtons.OK Then .btn2.Visible = False
 
+            ButtonPressed = MsgBoxButtonPressed.CancelButton
             .ShowDialog()
+            .Dispose()
 
         End With
 

@@ -370,8 +370,8 @@ Public Class Policies
             If Not _CanModifyDisplayOptions Then Codes.Append("DSPO;")
             If Not _CanAdminister Then Codes.Append("ADMN;")
             ' Defaults built with ResetDefaultValues and then CanExitClient off and LifeTime 14
-            ' give "EXIT;LFTM=14;RCON=60;". RCON is compared with 0, not 60, so the default of 60
-            ' is still written.
+            ' give "EXIT;LFTM=14;RCON=60;". RCON is always written, the default of 60 too, so 0
+            ' survives a round trip.
             If _LifeTime <> 7 Then Codes.Append("LFTM=" & _LifeTime.ToString & ";")
             ' The value is written as it is. It must not contain ";" or "=", or ToObject will
             ' split it wrongly.
@@ -379,7 +379,7 @@ Public Class Policies
             If Not _CanLinkDocument Then Codes.Append("LINK;")
             If _CanSendToAll Then Codes.Append("SEND;")
             If Not _CanBroadcast Then Codes.Append("BRDC;")
-            If _Reconnect <> 0 Then Codes.Append("RCON=" & _Reconnect.ToString & ";")
+            Codes.Append("RCON=" & _Reconnect.ToString & ";")
         Catch ex As Exception
             Throw New Exception("Policies.ToString():" & vbCrLf & ex.Message)
         End Try

@@ -172,6 +172,7 @@ Public Property UDPPort() As Integer
             _Trace = Cfg.Trace
             _GenPort = Cfg.GenPort
             _GenEnabled = Cfg.GenEnabled
+            _ConfigFileName = Cfg._ConfigFileName
         Catch Ex As Exception
             Throw New Exception("ServerConfig.CopyTo():" & vbCrLf & Ex.Message)
         End Try

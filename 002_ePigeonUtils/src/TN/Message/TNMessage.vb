@@ -174,8 +174,8 @@ Public Class TNMessage
         End Set
     End Property
     ''' <summary>
-    ''' Compares field by field against a parsed copy of Xmitted. Notify is not compared. The result
-    ''' is a boxed Boolean.
+    ''' Compares field by field against a parsed copy of Xmitted. Notify is not compared, and dates
+    ''' are compared as ToString writes them, to the second. The result is a boxed Boolean.
     ''' </summary>
     Public Function IsIdentical(ByVal Xmitted As String) As Object
 
@@ -191,10 +191,10 @@ Public Class TNMessage
         If Attachment <> Msg.Attachment Then Return False
         If AllowReply <> Msg.AllowReply Then Return False
         If ReceiptRequired <> Msg.ReceiptRequired Then Return False
-        If _CreationDate <> Msg.CreationDate Then Return False
-        If ModificationDate <> Msg.ModificationDate Then Return False
-        If _StartDate <> Msg.StartDate Then Return False
-        If ExpirationDate <> Msg.ExpirationDate Then Return False
+        If _CreationDate.ToString <> Msg.CreationDate.ToString Then Return False
+        If ModificationDate.ToString <> Msg.ModificationDate.ToString Then Return False
+        If _StartDate.ToString <> Msg.StartDate.ToString Then Return False
+        If ExpirationDate.ToString <> Msg.ExpirationDate.ToString Then Return False
         If DeleteAtExpiration <> Msg.DeleteAtExpiration Then Return False
         If _RepeatValue <> Msg.RepeatValue Then Return False
         If RepeatStep <> Msg.RepeatStep Then Return False
@@ -209,6 +209,7 @@ Public Class TNMessage
         Return True
 
     End Function
+    Private Shared LastTicks As Long
     Public Shared Function GetUniqueID() As String
 
         Const COUNTSIZE As Integer = 12
@@ -222,8 +223,10 @@ Public Class TNMessage
             Dim MyID As String
             Dim NewDate As Date = Date.Now
 
-            ' Ticks less a fixed offset, passed to Dec2Any with 36.
-            MyID = ePigeonUtils.TN.Math.Conversion.Dec2Any(NewDate.Ticks - 632085120000000000, 36)
+            ' Ticks less a fixed offset, passed to Dec2Any with 36. A clock that has not moved since
+            ' the last ID gives one tick more than that ID, so no two IDs made here are the same.
+            LastTicks = System.Math.Max(NewDate.Ticks, LastTicks + 1)
+            MyID = ePigeonUtils.TN.Math.Conversion.Dec2Any(LastTicks - 632085120000000000, 36)
 
             BuildID = New StringBuilder
             ' Left-pads MyID with 0 to 12 characters and puts - before every fourth character

@@ -73,7 +73,8 @@ Public Class Encryption
                 bOutput(LSourceText) = bClearText(LSourceText + 5)
             Next LSourceText
 
-            Return UTF8.GetString(bOutput)
+            ' One character a byte, as Encrypt writes them and DecryptQ reads them.
+            Return New String(Array.ConvertAll(bOutput, Function(B) Chr(B)))
 
         Catch Ex As Exception
             Dim ErrorDesc As String
