@@ -82,6 +82,12 @@ Public Class ToolTests
         Assert.Equal({"New password has been saved."}, Texts.ToArray)
         RunTool("noegiPe", Note(Texts))
         Assert.Equal("ERR 02 - Wrong password", Texts.Last)
+        ' A password made from today's date opens nothing either.
+        Dim Validator As New TNValidator.TNValidators.KeyValidator
+        Validator.Init()
+        Texts.Clear()
+        RunTool(Validator.Sign("Keeper" & Date.Today.Year & Date.Today.Month & Date.Today.Day), Note(Texts))
+        Assert.Equal({"ERR 02 - Wrong password"}, Texts.ToArray)
         Dim Opened As Boolean = False
         RunTool("newpass", Sub(F)
                                Opened = True

@@ -43,7 +43,7 @@ Partial Public Class ePigeonTool
             .Database = MyDB
             .TableName = "tblAdministrators"
             .Open()
-            If Not .Find("UserID:'" & uID & "'", "PrimaryKey") Then
+            If Not .Find("UserID:'" & uID.Replace("'", "''") & "'", "PrimaryKey") Then
                 .Insert()
                 .PutString("UserID", uID)
             End If
@@ -114,11 +114,8 @@ Partial Public Class ePigeonTool
             End If
         Else
             If Not myValidator.Validate("Password" & InputPass, Pass) Then
-                Pass = myValidator.Sign("Keeper" & Date.Today.Year.ToString & Date.Today.Month.ToString & Date.Today.Day.ToString)
-                If Pass <> InputPass Then
-                    MsgBox.Show("ERR 02 - Wrong password", "ePigeonTool", MsgBoxIcon.ErrorIcon, MsgBoxButtons.OK)
-                    Application.Exit()
-                End If
+                MsgBox.Show("ERR 02 - Wrong password", "ePigeonTool", MsgBoxIcon.ErrorIcon, MsgBoxButtons.OK)
+                Application.Exit()
             End If
         End If
 
@@ -149,7 +146,7 @@ Partial Public Class ePigeonTool
             Reg.SetValue("Signature", myValidator.Sign(propName & propValue))
             SaveProperty = True
         Finally
-            Reg.Close()
+            If Not Reg Is Nothing Then Reg.Close()
         End Try
 
     End Function
