@@ -1793,7 +1793,7 @@ Public Class ePigeonServerClass
                 .Args = Data(2)
                 .TCP = Nothing
                 .Agent = ""
-                .ConnnectedThruAgent = False
+                .ConnectedThruAgent = False
                 .IP = ""
                 .UserID = ""
             End With
@@ -1834,7 +1834,7 @@ Public Class ePigeonServerClass
                 .Args = Data(2)
                 .TCP = Nothing
                 .Agent = ""
-                .ConnnectedThruAgent = False
+                .ConnectedThruAgent = False
                 .IP = ""
                 .UserID = ""
             End With

@@ -13,7 +13,7 @@ Public Class XmitData
     Public TCP As Tcp
     Public Encrypted As Byte()
     Public Count As Integer
-    Public ConnnectedThruAgent As Boolean
+    Public ConnectedThruAgent As Boolean
 
     Public Sub New()
     End Sub
@@ -38,6 +38,6 @@ Public Class XmitData
         TCP = Other.TCP
         Encrypted = Other.Encrypted
         Count = Other.Count
-        ConnnectedThruAgent = Other.ConnnectedThruAgent
+        ConnectedThruAgent = Other.ConnectedThruAgent
     End Sub
 End Class
