@@ -348,27 +348,27 @@ Public Class ePigeonServerClass
             MyTrace.WriteLine("ePigeonServer:GetLevelsToSend")
         End If
         Dim Levels As VistaDBTable
-        Dim Q As StringBuilder
+        Dim SB As StringBuilder
         Levels = MyDB.OpenVistaTable("tblLevels")
-        Q = New StringBuilder("LVL" & vbSoh)
+        SB = New StringBuilder("LVL" & vbSoh)
         Try
             With Levels
                 .First()
                 While Not .EndOfSet
-                    Q.Append(.GetString("LevelName") & vbEtx)
-                    Q.Append(.GetString("Description") & vbEtx)
-                    Q.Append(.GetInt64("BackColor").ToString & vbEtx)
-                    Q.Append(.GetInt64("ForeColor").ToString & vbEtx)
-                    Q.Append(.GetInt64("ShadowColor").ToString & vbEtx)
-                    Q.Append(.GetBoolean("DrawShadow").ToString & vbEtx)
-                    Q.Append(.GetInt32("SoundType").ToString & vbEtx)
-                    Q.Append(.GetString("SoundFile") & vbEtx)
-                    Q.Append(.GetBoolean("Looping") & vbEtx)
-                    Q.Append(.GetInt32("Authority") & vbStx)
+                    SB.Append(.GetString("LevelName") & vbEtx)
+                    SB.Append(.GetString("Description") & vbEtx)
+                    SB.Append(.GetInt64("BackColor").ToString & vbEtx)
+                    SB.Append(.GetInt64("ForeColor").ToString & vbEtx)
+                    SB.Append(.GetInt64("ShadowColor").ToString & vbEtx)
+                    SB.Append(.GetBoolean("DrawShadow").ToString & vbEtx)
+                    SB.Append(.GetInt32("SoundType").ToString & vbEtx)
+                    SB.Append(.GetString("SoundFile") & vbEtx)
+                    SB.Append(.GetBoolean("Looping") & vbEtx)
+                    SB.Append(.GetInt32("Authority") & vbStx)
                     .Next()
                 End While
-                Q.Remove(Q.Length - 1, 1)
-                LevelsToSend = Encryptor.Encrypt(Q.ToString)
+                SB.Remove(SB.Length - 1, 1)
+                LevelsToSend = Encryptor.Encrypt(SB.ToString)
             End With
         Catch ex As Exception
             MyTrace.WriteException(ex)
@@ -559,7 +559,7 @@ Public Class ePigeonServerClass
         e.Tcp.Send(ConData)
 
         Dim sAgent As String
-        Dim Q As Collection
+        Dim Users As Collection
         Dim IP As String
 
         Try
@@ -580,7 +580,7 @@ Public Class ePigeonServerClass
         Dim DecryptQ As New ePigeonUtils.TN.Security.Encryption
         Dim IsThisAgent As Boolean = False
 
-        Q = New Collection
+        Users = New Collection
 
         Try
             MyTrace.WriteLine(IP & "(" & Net.Dns.GetHostByAddress(e.Tcp.RemoteEndPoint.Address).HostName & ") connected.")
@@ -611,7 +611,7 @@ Public Class ePigeonServerClass
 
                     Select Case cmd
                         Case "ADA"
-                            If Not IsAdministrator(Q) Then Exit Select
+                            If Not IsAdministrator(Users) Then Exit Select
                             With reply
                                 .CMD = "AUT"
                                 .UserID = Args
@@ -620,7 +620,7 @@ Public Class ePigeonServerClass
                             End With
                             AddCommandToQueue(reply)
                         Case "ADM"
-                            If Not IsAdministrator(Q) Then Exit Select
+                            If Not IsAdministrator(Users) Then Exit Select
                             Authorities(reply)
                         Case "AGN"
                             IsThisAgent = True
@@ -631,7 +631,7 @@ Public Class ePigeonServerClass
                             reply.TCP = e.Tcp
                             SendAuthorityToUser(reply)
                             SendPoliciesToUser(reply)
-                            SendGroupsToUser(reply, CType(Q(reply.UserID), RemoteUserInfos).MachineID)
+                            SendGroupsToUser(reply, CType(Users(reply.UserID), RemoteUserInfos).MachineID)
                             SendMessagesToUser(reply)
                             SendPackagesToUser(reply)
                         Case "ALM"
@@ -669,7 +669,7 @@ Public Class ePigeonServerClass
                             End With
                             AddCommandToQueue(reply)
                         Case "GPU"
-                            If Not IsAdministrator(Q) Then Exit Select
+                            If Not IsAdministrator(Users) Then Exit Select
                             GlobalPolicies = Args
                             Dim NewPolicy As New Policies(Args)
                             NewPolicy.SaveProperties()
@@ -836,7 +836,7 @@ Public Class ePigeonServerClass
                             End With
                             AddCommandToQueue(reply)
                         Case "SCU"
-                            If Not IsAdministrator(Q) Then Exit Select
+                            If Not IsAdministrator(Users) Then Exit Select
                             Dim OldConfig As New ServerConfig(Config)
 
                             Config.ToObject(Args)
@@ -869,7 +869,7 @@ Public Class ePigeonServerClass
                                 AddCommandToQueue(reply)
                             End Try
                         Case "SRI"
-                            If Not IsAdministrator(Q) Then Exit Select
+                            If Not IsAdministrator(Users) Then Exit Select
                             With reply
                                 .TCP = e.Tcp
                                 .CMD = "IUS"
@@ -877,7 +877,7 @@ Public Class ePigeonServerClass
                             End With
                             AddCommandToQueue(reply)
                         Case "SRR"
-                            If Not IsAdministrator(Q) Then Exit Select
+                            If Not IsAdministrator(Users) Then Exit Select
                             With reply
                                 .TCP = e.Tcp
                                 .CMD = "SRE"
@@ -913,7 +913,7 @@ Public Class ePigeonServerClass
                             End With
                             AddCommandToQueue(reply)
                         Case "UPD"
-                            If Not IsAdministrator(Q) Then Exit Select
+                            If Not IsAdministrator(Users) Then Exit Select
                             AddUserPolicies(Args, GlobalPolicies)
                             With reply
                                 .CMD = "POL"
@@ -930,7 +930,7 @@ Public Class ePigeonServerClass
                             End With
                             AddCommandToQueue(reply)
                         Case "UPU"
-                            If Not IsAdministrator(Q) Then Exit Select
+                            If Not IsAdministrator(Users) Then Exit Select
                             Dim Data() As String
                             Data = Args.Split(vbStx)
                             AddUserPolicies(Data(0), Data(1))
@@ -956,7 +956,7 @@ Public Class ePigeonServerClass
                                 UserSplit = reply.Args.Split(vbStx)
                                 Infos.ToObject(UserSplit(0))
                                 Infos.PostMaster = False
-                                Q.Add(Infos, Infos.UserID)
+                                Users.Add(Infos, Infos.UserID)
                                 MyTrace.WriteLine("**** User " & Infos.UserID & " identified on " & Infos.MachineID)
                                 Try
                                     ' --- Add the user to the pool
@@ -1000,7 +1000,7 @@ Public Class ePigeonServerClass
                 MyTrace.WriteLine("ePigeonServer:ClientServer - Closing connection - Updating DB and deleting Members")
             End If
 
-            For Each User As RemoteUserInfos In Q
+            For Each User As RemoteUserInfos In Users
                 UpdateUserInDB(User, "", False)
                 Try
                     Members.Remove(User.UserID, e.Tcp)
