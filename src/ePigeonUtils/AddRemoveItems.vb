@@ -54,7 +54,7 @@ Partial Public Class AddRemoveItems
                 .First()
                 If DataType = DataList.Users Then
                     ' on utilise "while not eof", car si la table est vide, on a une erreur "empty table" à la lecture du nom
-                    ' du ócompteô.
+                    ' du « compte ».
                     While Not .EndOfSet
                         ' Trailing spaces are trimmed so these names can equal the entries passed
                         ' to RemoveActual.
@@ -122,8 +122,8 @@ Partial Public Class AddRemoveItems
             Me.Close()
         End Sub
 
-        ' Transfère une liste d'items d'un listbox ó source ô dans un listbox ó destination ô
-        ' Les items transférés sont supprimés du listbox ó source ô
+        ' Transfère une liste d'items d'un listbox « source » dans un listbox « destination »
+        ' Les items transférés sont supprimés du listbox « source »
         Private Sub XferData(ByVal Src As ListBox, ByVal Dest As ListBox)
             If Src.SelectedItems.Count > 0 Then
                 Me.Cursor = Cursors.WaitCursor
@@ -145,7 +145,7 @@ Partial Public Class AddRemoveItems
             txtTyping.Clear()
         End Sub
 
-        Private Sub lblSelected_DoubleClick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles lstSelected.DoubleClick, btnRemove.Click
+        Private Sub lstSelected_DoubleClick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles lstSelected.DoubleClick, btnRemove.Click
             XferData(lstSelected, lstAvailable)
         End Sub
 
