@@ -25,9 +25,9 @@ Partial Public Class MsgBox
             ' must follow the MsgBoxIcon order.
             .PictureBox1.Image = .ImageListIcon.Images(Icon)
 
-            ' Relies on the enum's numeric order: values below 2 get OK/Cancel, everything
+            ' Relies on the enum's numeric order: values below Yes_No get OK/Cancel, everything
             ' else Yes/No/Cancel.
-            If Buttons < 2 Then
+            If Buttons < MsgBoxButtons.Yes_No Then
                 .btn1.Text = "OK"
                 .btn1.Image = .ImageListButton.Images(0)
                 .btn1.Tag = MsgBoxButtonPressed.OKButton
