@@ -47,7 +47,7 @@ Partial Public Class ePigeonTool
                 .Insert()
                 .PutString("UserID", uID)
             End If
-            .PutInt32("Authority", 3)
+            .PutInt32("Authority", UserInfos.Authority.Administrator)
             .PutString("Code", TN.Security.Encryption.Encode(uID))
             .Post()
             .Close()
