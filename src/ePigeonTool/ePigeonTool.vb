@@ -58,7 +58,7 @@ Partial Public Class ePigeonTool
         SendCommandToService(201)
     End Sub
 
-    Private Sub btnConfig_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnConfigureServer.Click
+    Private Sub btnConfigureServer_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnConfigureServer.Click
         Dim ConfigForm As New frmServerConfig
 
         AddHandler ConfigForm.ConfigUpdated, AddressOf ConfigUpdated
